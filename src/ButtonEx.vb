@@ -1,0 +1,3 @@
+Public Class ButtonEx
+    Inherits Button
+End Class

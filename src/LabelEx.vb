@@ -1,0 +1,3 @@
+Public Class LabelEx
+    Inherits Label
+End Class

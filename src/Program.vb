@@ -1,0 +1,5 @@
+Module Program
+    Sub Main()
+        Application.Run(New AppendMaterialLibraryForm())
+    End Sub
+End Module

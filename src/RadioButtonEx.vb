@@ -1,0 +1,3 @@
+Public Class RadioButtonEx
+    Inherits RadioButton
+End Class
