@@ -746,7 +746,7 @@ Public Class AppendMaterialLibraryForm
                                "　　　値:   " & StrOriginal, "ユーザ定義材料ライブラリ一括登録ツール", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, MessageBoxOptions.DefaultDesktopOnly)
                 NGFlag = False
                 Exit Try
-            ElseIf StrOriginal.IndexOf("|"c) > 0 Then
+            ElseIf StrOriginal.IndexOf("|"c) >= 0 Then
                 MessageBox.Show("入力された値は無効です。" & vbNewLine & _
                                Rows & "行目の" & oArrayVaule2(Columns) & "は　|　 禁則文字が含まれています。" & vbNewLine & _
                                "入力データを確認して下さい。", "ユーザ定義材料ライブラリ一括登録ツール", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, MessageBoxOptions.DefaultDesktopOnly)
