@@ -1,5 +1,3 @@
-Imports System.Text.RegularExpressions
-
 Public Class ExecuteTests
     Implements IDisposable
     Private Const Header As String = "カテゴリ,材料名,弾性係数,ポアソン比,せん断弾性係数,質量密度"

@@ -1,7 +1,3 @@
-Imports System.Reflection
-Imports System.Runtime.ExceptionServices
-Imports System.Threading
-
 ' Runs a body on an STA thread, as the program runs its window, with a timer that answers what the
 ' window shows: each file dialog gets the next name of Files (or is cancelled when none is left),
 ' and each message box is answered with its default button, its text kept in Messages.
