@@ -179,7 +179,7 @@ Public Class AppendMaterialLibraryForm
                 ' Example: "lib.sldmat" becomes "lib_" followed by a yyyyMMddHHmmss stamp and
                 ' ".sldmat.bak". The backup is made before the CSV is read, so every later exit
                 ' except the one below leaves it in place.
-                BackupFileName = Sldmatpath.Replace(".sldmat", "_" + DateTime.Now.ToString("yyyyMMddHHmmss") + ".sldmat.bak")
+                BackupFileName = Replace(Sldmatpath, ".sldmat", "_" + DateTime.Now.ToString("yyyyMMddHHmmss") + ".sldmat.bak", 1, -1, CompareMethod.Text)
                 FileCopy(Sldmatpath, BackupFileName)
             Else
                 If System.IO.File.Exists(Sldmatpath) Then
@@ -197,8 +197,8 @@ Public Class AppendMaterialLibraryForm
             Dim ArrayList3 As ArrayList = New ArrayList()
             ' Each Titlename entry has the form key=left;right. Left is the internal name
             ' (Category, MaterialName, property tag) and right is the CSV header text. An entry
-            ' without ";" throws at Arraytmp(1), and the general Catch ends the run without a
-            ' message.
+            ' without ";" throws at Arraytmp(1), and the general Catch ends the run with the
+            ' error's message.
             GetPrivateProfileSection("Titlename", buf, buf.Length, iniFile)
             'セクション配列を作成
             sections = buf.TrimEnd(vbNullChar).Split(vbNullChar)
@@ -501,7 +501,9 @@ Public Class AppendMaterialLibraryForm
                     Exit Sub
                 End If
 
-                Using writer As New StreamWriter(Sldmatpath, False, System.Text.Encoding.GetEncoding("UTF-16"))
+                ' The file is opened without emptying it and is emptied only once the new text is
+                ' built, so an error while building leaves it as it was.
+                Using writer As New StreamWriter(New FileStream(Sldmatpath, FileMode.OpenOrCreate), System.Text.Encoding.GetEncoding("UTF-16"))
                     ' Offsets found in AimingExtract match positions in text only until the first
                     ' insert of this pass. The category and existing-material paths look up their
                     ' offsets before anything has been inserted.
@@ -681,6 +683,7 @@ Public Class AppendMaterialLibraryForm
                     End If
 
                     lineOriginal = text.ToString()
+                    writer.BaseStream.SetLength(0)
                     writer.WriteLine(lineOriginal)
                     writer.Close()
                 End Using
@@ -693,7 +696,7 @@ Public Class AppendMaterialLibraryForm
         Catch ex As System.IO.IOException
             MessageBox.Show("別のプロセスで使用されているため、プロセスはファイルにアクセスできません。", "ユーザ定義材料ライブラリ一括登録ツール", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, MessageBoxOptions.DefaultDesktopOnly)
         Catch ex As Exception
-            Exit Try
+            MessageBox.Show("登録を中止しました。" & vbNewLine & ex.Message, "ユーザ定義材料ライブラリ一括登録ツール", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, MessageBoxOptions.DefaultDesktopOnly)
         End Try
 
     End Sub

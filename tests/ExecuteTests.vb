@@ -87,8 +87,25 @@ Public Class ExecuteTests
         Assert.Equal(before, File.ReadAllBytes(library))
     End Sub
 
+    <Fact>
+    Public Sub AFailedRunLeavesTheLibraryAsItWasAndSaysSo()
+        WriteLibrary("<classification name=""鋼""></classification>" & vbCrLf)
+        Dim before = File.ReadAllBytes(library)
+        Dim ini = Path.Combine(Path.GetDirectoryName(GetType(RalroRel.AppendMaterialLibraryForm).Assembly.Location), "Setup.ini")
+        Dim shipped = File.ReadAllText(ini)
+        ' With [Titlename] cut after its 26th entry, the column loop reads past the last column.
+        File.WriteAllText(ini, shipped.Remove(shipped.IndexOf("27=")))
+        Try
+            Assert.StartsWith("登録を中止しました。", Assert.Single(Execute(Header & vbLf & "鋼,SS400,2.06e11,0.3,7.9e10,7850", True)))
+        Finally
+            File.WriteAllText(ini, shipped)
+        End Try
+        Assert.Equal(before, File.ReadAllBytes(library))
+    End Sub
+
     <Theory>
     <InlineData("材料名,カテゴリ,弾性係数" & vbLf & "SS400,鋼,2e11", "必須項目が所定の列にありません。")>
+    <InlineData("カテゴリ,材料名" & vbLf & "鋼,SS400", "登録を中止しました。")>
     <InlineData("カテゴリ,材料名,弾性係数" & vbLf & "鋼,,2e11", "最適なCSVデータではありません。")>
     <InlineData("カテゴリ,材料名,弾性係数" & vbLf & "鋼,SS400,2e11" & vbLf & "鋼,S45C,2e11x", "場所:   2行目のEX" & vbNewLine & "　　　値:   2e11x")>
     <InlineData("カテゴリ,材料名,弾性係数" & vbLf & "鋼,|SS400,2e11", "1行目のMaterialNameは　|　 禁則文字が含まれています。")>
