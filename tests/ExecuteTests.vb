@@ -91,15 +91,9 @@ Public Class ExecuteTests
     Public Sub AFailedRunLeavesTheLibraryAsItWasAndSaysSo()
         WriteLibrary("<classification name=""鋼""></classification>" & vbCrLf)
         Dim before = File.ReadAllBytes(library)
-        Dim ini = Path.Combine(Path.GetDirectoryName(GetType(RalroRel.AppendMaterialLibraryForm).Assembly.Location), "Setup.ini")
-        Dim shipped = File.ReadAllText(ini)
         ' With [Titlename] cut after its 26th entry, the column loop reads past the last column.
-        File.WriteAllText(ini, shipped.Remove(shipped.IndexOf("27=")))
-        Try
-            Assert.StartsWith("登録を中止しました。", Assert.Single(Execute(Header & vbLf & "鋼,SS400,2.06e11,0.3,7.9e10,7850", True)))
-        Finally
-            File.WriteAllText(ini, shipped)
-        End Try
+        SetupIni.Edit(Function(shipped) shipped.Remove(shipped.IndexOf("27=")),
+            Sub() Assert.StartsWith("登録を中止しました。", Assert.Single(Execute(Header & vbLf & "鋼,SS400,2.06e11,0.3,7.9e10,7850", True))))
         Assert.Equal(before, File.ReadAllBytes(library))
     End Sub
 
