@@ -75,7 +75,7 @@ Public Class AppendMaterialLibraryForm
         Dim DialogTitle As String = Nothing                          '参照ダイアログタイトル
         Dim ArrayValue As String = Nothing                           '値(左側)(iniファイルで利用)※SolidWorks材料データでは利用不可
         Dim ArrayValue2 As String = Nothing                          '値(右側)(iniファイルで利用)※SolidWorks材料データでは利用不可
-        Dim OArrayLine1 As Integer                                   '行データ1                                   OpenFileDialogで取得する材料データファイル用(オリジナル)
+        Dim OArrayColumn As Integer                                  '列位置                                      OpenFileDialogで取得する材料データファイル用(オリジナル)
         Dim A(,) As String                                           '行データ連想配列                            OpenFileDialogで取得する材料データファイル用(オリジナル)
         Dim illegalCount As Integer = Nothing                        '禁則文字カウンタ                            OpenFileDialogで取得する材料データファイル用(オリジナル)
         Dim Coll As Collection                                       'コレクション［ColumnsNo]なる変数名           OpenFileDialogで取得する材料データファイル用(オリジナル)
@@ -90,7 +90,7 @@ Public Class AppendMaterialLibraryForm
         Dim oDicKey As String = Nothing
         Dim FirstFlag As Boolean = Nothing
         Dim tempClass As Long
-        Dim tempClassAfter As Long
+        Dim lastColumn As Long
         Dim countSkip As Long
         Dim tagClass As String
         Dim tagName As String
@@ -114,7 +114,7 @@ Public Class AppendMaterialLibraryForm
         Dim Vline As Integer
         Dim AppendSldmatFlag As Boolean
         Dim wCnt As Long
-        Dim wrtLine As Long
+        Dim wrtColumn As Long
         Dim IlrCount As Long
         Dim flagIlr As Boolean
         Dim Category As Object
@@ -266,16 +266,16 @@ Public Class AppendMaterialLibraryForm
             Coll = New Microsoft.VisualBasic.Collection()
             ' Coll maps the header text of the first three Titlename entries to their CSV column.
             ' A header that appears twice makes Coll.Add throw a duplicate-key error.
-            For OArrayLine1 = 0 To UBound(A, 2) Step 1
-                If A(0, OArrayLine1) = ArrayList3(0) Then
+            For OArrayColumn = 0 To UBound(A, 2) Step 1
+                If A(0, OArrayColumn) = ArrayList3(0) Then
                     illegalCount += 1
-                    Coll.Add(OArrayLine1, ArrayList3(0))
-                ElseIf A(0, OArrayLine1) = ArrayList3(1) Then
+                    Coll.Add(OArrayColumn, ArrayList3(0))
+                ElseIf A(0, OArrayColumn) = ArrayList3(1) Then
                     illegalCount += 1
-                    Coll.Add(OArrayLine1, ArrayList3(1))
-                ElseIf A(0, OArrayLine1) = ArrayList3(2) Then
+                    Coll.Add(OArrayColumn, ArrayList3(1))
+                ElseIf A(0, OArrayColumn) = ArrayList3(2) Then
                     illegalCount += 1
-                    Coll.Add(OArrayLine1, ArrayList3(2))
+                    Coll.Add(OArrayColumn, ArrayList3(2))
                 End If
             Next
 
@@ -342,14 +342,14 @@ Public Class AppendMaterialLibraryForm
 
             'CSV禁則文字確認
             For wCnt = 1 To UBound(A, 1) Step 1                          '行カウンタ1からUBoundの長さで廻す
-                For wrtLine = 0 To UBound(A, 2) Step 1                   '列カウンタ0からUBoundの長さで廻す
-                    A(wCnt, wrtLine) = IllegalChar(A(wCnt, wrtLine), wCnt, wrtLine, ArrayList2, AppendSldmatFlag)
+                For wrtColumn = 0 To UBound(A, 2) Step 1                 '列カウンタ0からUBoundの長さで廻す
+                    A(wCnt, wrtColumn) = IllegalChar(A(wCnt, wrtColumn), wCnt, wrtColumn, ArrayList2, AppendSldmatFlag)
                     If Not AppendSldmatFlag Then Exit Sub
                 Next
             Next
 
             CsvLineAfterCount = 0
-            tempClassAfter = 122
+            lastColumn = 122
             countSkip = 0
             tagName = Nothing
             For Each rItem In ArrayList2
@@ -512,7 +512,7 @@ Public Class AppendMaterialLibraryForm
                     flagIlr = False
                     ' The column loop reads A(0, 0..122). A has as many columns as Titlename has
                     ' entries, so Titlename must hold at least 123 entries.
-                    For IlrCount = 0 To tempClassAfter
+                    For IlrCount = 0 To lastColumn
                         ' CsvLineAfterCount counts through ArrayList3 until the header matches, so
                         ' CsvLineAfterCount - 1 is that entry's position in Titlename, and
                         ' ArrayList2 at that position is its left-hand name.
