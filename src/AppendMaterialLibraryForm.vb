@@ -115,8 +115,8 @@ Public Class AppendMaterialLibraryForm
         Dim AppendSldmatFlag As Boolean
         Dim wCnt As Long
         Dim wrtColumn As Long
-        Dim IlrCount As Long
-        Dim flagIlr As Boolean
+        Dim columnNo As Long
+        Dim ExistingMaterialFlag As Boolean
         Dim Category As Object
         Dim sCategory As String
         Dim sMaterialName As String
@@ -509,20 +509,20 @@ Public Class AppendMaterialLibraryForm
                     ' offsets before anything has been inserted.
                     text = New StringBuilder(AimingExtract)
                     '+++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
-                    flagIlr = False
+                    ExistingMaterialFlag = False
                     ' The column loop reads A(0, 0..122). A has as many columns as Titlename has
                     ' entries, so Titlename must hold at least 123 entries.
-                    For IlrCount = 0 To lastColumn
+                    For columnNo = 0 To lastColumn
                         ' CsvLineAfterCount counts through ArrayList3 until the header matches, so
                         ' CsvLineAfterCount - 1 is that entry's position in Titlename, and
                         ' ArrayList2 at that position is its left-hand name.
                         For Each rSource In ArrayList3
                             CsvLineAfterCount = CsvLineAfterCount + 1
-                            If flagIlr Then Exit For
-                            If A(0, IlrCount) = rSource Then '※行列を入れ替える場合変化させ調整。
+                            If ExistingMaterialFlag Then Exit For
+                            If A(0, columnNo) = rSource Then '※行列を入れ替える場合変化させ調整。
                                 ' A Nothing cell comes from a row shorter than the header. It
                                 ' writes nothing and moves to the next column.
-                                If A(MAIN2 + 1, IlrCount) IsNot Nothing Then
+                                If A(MAIN2 + 1, columnNo) IsNot Nothing Then
                                     If ArrayList2(CsvLineAfterCount - 1) = "Category" Then
                                         ' FirstFlag True means the category is not yet in the
                                         ' file, so a new classification is opened. False moves on
@@ -530,13 +530,13 @@ Public Class AppendMaterialLibraryForm
                                         ' category.
                                         FirstFlag = True
                                         For Each rCheck In ClassNameList
-                                            If rCheck = A(MAIN2 + 1, IlrCount) Then
+                                            If rCheck = A(MAIN2 + 1, columnNo) Then
                                                 FirstFlag = False
                                                 Exit For
                                             End If
                                         Next
                                         If Not FirstFlag Then Exit For                                               '次の列へ。
-                                        writeText = T & "<classification name=""" & A(MAIN2 + 1, IlrCount) & """>"
+                                        writeText = T & "<classification name=""" & A(MAIN2 + 1, columnNo) & """>"
                                         ' The new classification goes after the last existing one.
                                         ' If there is none, it goes at the offset found after
                                         ' "</curves>".
@@ -561,7 +561,7 @@ Public Class AppendMaterialLibraryForm
                                         If FirstFlag = True Then
                                             text.Insert(Vline, vbCrLf)
                                             Vline = Vline + vbCrLf.Length
-                                            insertText = T & T & "<material name=""" & A(MAIN2 + 1, IlrCount) & """ description=""-"" propertysource=""0"">" + vbCrLf + T & T & T & "<physicalproperties>"
+                                            insertText = T & T & "<material name=""" & A(MAIN2 + 1, columnNo) & """ description=""-"" propertysource=""0"">" + vbCrLf + T & T & T & "<physicalproperties>"
                                             text.Insert(Vline, insertText)
                                             Vline = Vline + Len(insertText)
                                             insertText = Nothing
@@ -590,23 +590,23 @@ Public Class AppendMaterialLibraryForm
                                         For tempCount = 0 To MaterialNameList.Count - 1
                                             ' The bounds are strict, so only material lines
                                             ' between this category's line and the next
-                                            ' classification line count. A duplicate sets flagIlr,
-                                            ' which skips the rest of the row and the closing
-                                            ' block below.
+                                            ' classification line count. A duplicate sets
+                                            ' ExistingMaterialFlag, which skips the rest of the row
+                                            ' and the closing block below.
                                             If (classOccur < MaterialLineList(tempCount) And classOccurAfter > MaterialLineList(tempCount)) AndAlso sMaterialName = MaterialNameList(tempCount) Then
-                                                flagIlr = True
+                                                ExistingMaterialFlag = True
                                                 Exit For
                                             End If
                                         Next
 
-                                        If flagIlr Then
+                                        If ExistingMaterialFlag Then
                                             Exit For
                                         End If
                                         For Each rCheck In ClassNameList
-                                            ' IlrCount - 1 is the category cell only because the
+                                            ' columnNo - 1 is the category cell only because the
                                             ' check above forces Category into column 0 and
                                             ' MaterialName into column 1.
-                                            If rCheck = A(MAIN2 + 1, IlrCount - 1) Then
+                                            If rCheck = A(MAIN2 + 1, columnNo - 1) Then
                                                 tagClassification = "<classification name=""" & rCheck & """"c & ">"
                                                 indexClassification = AimingExtract.IndexOf(tagClassification)
                                                 ' The minus 3 steps back over the CR, LF and tab
@@ -620,7 +620,7 @@ Public Class AppendMaterialLibraryForm
                                                 Exit For
                                             End If
                                         Next
-                                        insertText = T & T & "<material name=""" & A(MAIN2 + 1, IlrCount) & """  description=""-"" propertysource=""0"">" + vbCrLf + T & T & T & "<physicalproperties>"
+                                        insertText = T & T & "<material name=""" & A(MAIN2 + 1, columnNo) & """  description=""-"" propertysource=""0"">" + vbCrLf + T & T & T & "<physicalproperties>"
                                         text.Insert(Vline, vbCrLf)                          '1
                                         Vline = Vline + vbCrLf.Length                       '2
                                         text.Insert(Vline, insertText)                      '3
@@ -642,7 +642,7 @@ Public Class AppendMaterialLibraryForm
                                         ' <Name displayname="Header" value="cell"
                                         ' usepropertycurve="0" />. A cell that is an empty string
                                         ' still produces an element with value "".
-                                        insertText = T & T & T & T & "<" & ArrayList2(CsvLineAfterCount - 1) & " displayname=" & """"c & rSource & """"c & " value=" & """"c & A(MAIN2 + 1, IlrCount) & """"c & " usepropertycurve=" & """"c & "0" & """"c & " />"
+                                        insertText = T & T & T & T & "<" & ArrayList2(CsvLineAfterCount - 1) & " displayname=" & """"c & rSource & """"c & " value=" & """"c & A(MAIN2 + 1, columnNo) & """"c & " usepropertycurve=" & """"c & "0" & """"c & " />"
                                         text.Insert(Vline, insertText)
                                         Vline = Vline + Len(insertText)
                                         insertText = Nothing
@@ -671,7 +671,7 @@ Public Class AppendMaterialLibraryForm
                         insertText = Nothing
                         CsvLineAfterCount = 0
                     Else
-                        If flagIlr = False Then                                                         '既存カテゴリで、後すべて作成
+                        If ExistingMaterialFlag = False Then                                                         '既存カテゴリで、後すべて作成
                             text.Insert(Vline, vbCrLf)          '1
                             Vline = Vline + vbCrLf.Length       '2
                             insertText = T & T & T & "</physicalproperties>" + vbCrLf + T & T & T & "<xhatch name=""なし"" angle=""0"" scale=""1""/>" + vbCrLf + T & T & T & "<shaders>" + vbCrLf + T & T & T & T & "<pwshader2 name=""色"" path=""\color.p2m""/>" + vbCrLf + T & T & T & "</shaders>" + vbCrLf + T & T & T & "<swatchcolor RGB=""CAD1EE"">" + vbCrLf + T & T & T & T & "<sldcolorswatch:Optical Ambient=""1.000000"" Transparency=""0.000000"" Diffuse=""1.000000"" Specularity=""1.000000"" Shininess=""0.310000"" Emission=""0.000000""/>" + vbCrLf + T & T & T & "</swatchcolor>" + vbCrLf + T & T & "</material>"
