@@ -402,7 +402,7 @@ Public Class AppendMaterialLibraryForm
             ' on every pass, so each row sees what earlier rows inserted.
             For MAIN2 = 0 To UBound(A, 1) - 1
 
-                '①この階層で必要な変数・配列等を作る
+                'この階層で必要な変数・配列等を作る
                 SldmatLineList = New ArrayList
                 AimingExtract = Nothing                                                       'リセット
                 'Sldmatファイルの読込と情報取得
@@ -424,7 +424,7 @@ Public Class AppendMaterialLibraryForm
                 ClassNameList = New ArrayList
                 ClassLineList = New ArrayList
 
-                '②sldmat行読み込む。分類の設定を含む行を見つける
+                'sldmat行読み込む。分類の設定を含む行を見つける
                 For Each line In SldmatLineList    'リストのループはDoLoop等より任意アドレス指定ができないぶん、シンプル
 
                     If (line = ControlChars.NullChar) Or (line = Nothing) Then
@@ -444,7 +444,7 @@ Public Class AppendMaterialLibraryForm
                 Next
 
 
-                '②sldmat行読み込む。マテリアル名の設定を含む行を見つける
+                'sldmat行読み込む。マテリアル名の設定を含む行を見つける
                 MaterialNameList = New ArrayList
                 lineCount = 0
                 MaterialLineList = New ArrayList
@@ -621,10 +621,10 @@ Public Class AppendMaterialLibraryForm
                                             End If
                                         Next
                                         insertText = T & T & "<material name=""" & A(MAIN2 + 1, columnNo) & """  description=""-"" propertysource=""0"">" + vbCrLf + T & T & T & "<physicalproperties>"
-                                        text.Insert(Vline, vbCrLf)                          '1
-                                        Vline = Vline + vbCrLf.Length                       '2
-                                        text.Insert(Vline, insertText)                      '3
-                                        Vline = Vline + Len(insertText)                     '4
+                                        text.Insert(Vline, vbCrLf)
+                                        Vline = Vline + vbCrLf.Length
+                                        text.Insert(Vline, insertText)
+                                        Vline = Vline + Len(insertText)
                                         insertText = Nothing
                                         ClassificationCount = ClassificationCount + 1
                                         CsvLineAfterCount = 0
@@ -636,8 +636,8 @@ Public Class AppendMaterialLibraryForm
                                         '何もしない
                                     Else
                                         '(物理特性)各行取得
-                                        text.Insert(Vline, vbCrLf)          '1
-                                        Vline = Vline + vbCrLf.Length       '2
+                                        text.Insert(Vline, vbCrLf)
+                                        Vline = Vline + vbCrLf.Length
                                         ' For a Titlename value "Name;Header", the cell becomes
                                         ' <Name displayname="Header" value="cell"
                                         ' usepropertycurve="0" />. A cell that is an empty string
@@ -661,8 +661,8 @@ Public Class AppendMaterialLibraryForm
                     ' A new category closes both the material and the classification it opened. An
                     ' existing category closes only the material.
                     If FirstFlag = True Then                                                            '新規マテリアル登録
-                        text.Insert(Vline, vbCrLf)          '1
-                        Vline = Vline + vbCrLf.Length       '2
+                        text.Insert(Vline, vbCrLf)
+                        Vline = Vline + vbCrLf.Length
                         insertText = T & T & T & "</physicalproperties>" + vbCrLf + T & T & T & "<xhatch name=""なし"" angle=""0"" scale=""1""/>" + vbCrLf + T & T & T & "<shaders>" + vbCrLf + T & T & T & T & "<pwshader2 name=""色"" path=""\color.p2m""/>" + vbCrLf + T & T & T & "</shaders>" + vbCrLf + T & T & T & "<swatchcolor RGB=""CAD1EE"">" + vbCrLf + T & T & T & T & "<sldcolorswatch:Optical Ambient=""1.000000"" Transparency=""0.000000"" Diffuse=""1.000000"" Specularity=""1.000000"" Shininess=""0.310000"" Emission=""0.000000""/>" + vbCrLf + T & T & T & "</swatchcolor>" + vbCrLf + T & T & "</material>" + vbCrLf + T & "</classification>"
                         text.Insert(Vline, insertText)
                         ' Vline leaves out the closing classification tag, so it stays at the end
@@ -672,8 +672,8 @@ Public Class AppendMaterialLibraryForm
                         CsvLineAfterCount = 0
                     Else
                         If ExistingMaterialFlag = False Then                                                         '既存カテゴリで、後すべて作成
-                            text.Insert(Vline, vbCrLf)          '1
-                            Vline = Vline + vbCrLf.Length       '2
+                            text.Insert(Vline, vbCrLf)
+                            Vline = Vline + vbCrLf.Length
                             insertText = T & T & T & "</physicalproperties>" + vbCrLf + T & T & T & "<xhatch name=""なし"" angle=""0"" scale=""1""/>" + vbCrLf + T & T & T & "<shaders>" + vbCrLf + T & T & T & T & "<pwshader2 name=""色"" path=""\color.p2m""/>" + vbCrLf + T & T & T & "</shaders>" + vbCrLf + T & T & T & "<swatchcolor RGB=""CAD1EE"">" + vbCrLf + T & T & T & T & "<sldcolorswatch:Optical Ambient=""1.000000"" Transparency=""0.000000"" Diffuse=""1.000000"" Specularity=""1.000000"" Shininess=""0.310000"" Emission=""0.000000""/>" + vbCrLf + T & T & T & "</swatchcolor>" + vbCrLf + T & T & "</material>"
                             text.Insert(Vline, insertText)
                             Vline = Vline + Len(insertText)
