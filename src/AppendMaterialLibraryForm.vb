@@ -287,8 +287,7 @@ Public Class AppendMaterialLibraryForm
                 Dim CategoryName As String = A(rowCount, Coll(ArrayList3(0)))
                 Dim MaterialNameStr As String = A(rowCount, Coll(ArrayList3(1)))
                 If CategoryDic.ContainsKey(CategoryName) Then
-                    Dim oMaterialList As New List(Of String)
-                    oMaterialList = CategoryDic(CategoryName)
+                    Dim oMaterialList As List(Of String) = CategoryDic(CategoryName)
                     If Not oMaterialList.Contains(MaterialNameStr) Then oMaterialList.Add(MaterialNameStr)
                     CategoryDic.Remove(CategoryName)
                     CategoryDic.Add(CategoryName, oMaterialList)
