@@ -77,7 +77,7 @@ Public Class AppendMaterialLibraryForm
         Dim ArrayValue2 As String = Nothing                          '値(右側)(iniファイルで利用)※SolidWorks材料データでは利用不可
         Dim OArrayColumn As Integer                                  '列位置                                      OpenFileDialogで取得する材料データファイル用(オリジナル)
         Dim A(,) As String                                           '行データ連想配列                            OpenFileDialogで取得する材料データファイル用(オリジナル)
-        Dim illegalCount As Integer = Nothing                        '禁則文字カウンタ                            OpenFileDialogで取得する材料データファイル用(オリジナル)
+        Dim requiredCount As Integer = Nothing                       '必須項目カウンタ                            OpenFileDialogで取得する材料データファイル用(オリジナル)
         Dim Coll As Collection                                       'コレクション［ColumnsNo]なる変数名           OpenFileDialogで取得する材料データファイル用(オリジナル)
         Dim CategoryDic As Dictionary(Of String, List(Of String))    'ディクショナリー                            OpenFileDialogで取得する材料データファイル用(オリジナル)
         Dim MstnsLine As String = Nothing                            'クラスの指定："http//www.solidworks.com/sldmaterials"
@@ -117,7 +117,7 @@ Public Class AppendMaterialLibraryForm
         Dim wrtColumn As Long
         Dim columnNo As Long
         Dim ExistingMaterialFlag As Boolean
-        Dim Category As Object
+        Dim CategoryMaterialDic As Object
         Dim sCategory As String
         Dim sMaterialName As String
         Dim tempCount As Integer
@@ -262,19 +262,19 @@ Public Class AppendMaterialLibraryForm
             End Using
 
             'コレクションの作成//各項目のcsv列位置取得
-            illegalCount = 0
+            requiredCount = 0
             Coll = New Microsoft.VisualBasic.Collection()
             ' Coll maps the header text of the first three Titlename entries to their CSV column.
             ' A header that appears twice makes Coll.Add throw a duplicate-key error.
             For OArrayColumn = 0 To UBound(A, 2) Step 1
                 If A(0, OArrayColumn) = ArrayList3(0) Then
-                    illegalCount += 1
+                    requiredCount += 1
                     Coll.Add(OArrayColumn, ArrayList3(0))
                 ElseIf A(0, OArrayColumn) = ArrayList3(1) Then
-                    illegalCount += 1
+                    requiredCount += 1
                     Coll.Add(OArrayColumn, ArrayList3(1))
                 ElseIf A(0, OArrayColumn) = ArrayList3(2) Then
-                    illegalCount += 1
+                    requiredCount += 1
                     Coll.Add(OArrayColumn, ArrayList3(2))
                 End If
             Next
@@ -366,27 +366,27 @@ Public Class AppendMaterialLibraryForm
 
             'カテゴリとマテリアル名の重複確認
             loopCounter = 1
-            Category = Nothing
+            CategoryMaterialDic = Nothing
             oDicKey = Nothing
             ' Keys are "category:material". Scripting.Dictionary compares binary by default, so
             ' the check is case-sensitive. Row 0 is included, so a data row equal to the header
             ' text also counts as a duplicate.
-            Category = CreateObject("Scripting.Dictionary")
+            CategoryMaterialDic = CreateObject("Scripting.Dictionary")
 
             For loopCounter = 0 To UBound(A, 1)             '行カウンタを0から指定の行数まで回す
                 oDicKey = A(loopCounter, Coll(ArrayList3(0)))
                 oDicKey = oDicKey + ":" + A(loopCounter, Coll(ArrayList3(1)))
-                If Not Category.Exists(oDicKey) Then
-                    Category.Add(oDicKey, oDicKey)
+                If Not CategoryMaterialDic.Exists(oDicKey) Then
+                    CategoryMaterialDic.Add(oDicKey, oDicKey)
                 Else
                     MessageBox.Show(oDicKey & "カテゴリとマテリアル名は重複している為、" & vbNewLine & "登録が出来ません。CSVファイルを確認して下さい。", "ユーザ定義材料ライブラリ一括登録ツール", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, MessageBoxOptions.DefaultDesktopOnly)
-                    Category = Nothing
+                    CategoryMaterialDic = Nothing
                     oDicKey = Nothing
                     Exit Sub
 
                 End If
             Next
-            Category = Nothing
+            CategoryMaterialDic = Nothing
             oDicKey = Nothing
 
             'CSVのLINE行ループ設定
