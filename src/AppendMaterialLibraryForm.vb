@@ -670,7 +670,7 @@ Public Class AppendMaterialLibraryForm
                         insertText = Nothing
                         CsvLineAfterCount = 0
                     Else
-                        If ExistingMaterialFlag = False Then                                                         '既存カテゴリで、後すべて作成
+                        If ExistingMaterialFlag = False Then                                            '既存カテゴリで、後すべて作成
                             text.Insert(Vline, vbCrLf)
                             Vline = Vline + vbCrLf.Length
                             insertText = T & T & T & "</physicalproperties>" + vbCrLf + T & T & T & "<xhatch name=""なし"" angle=""0"" scale=""1""/>" + vbCrLf + T & T & T & "<shaders>" + vbCrLf + T & T & T & T & "<pwshader2 name=""色"" path=""\color.p2m""/>" + vbCrLf + T & T & T & "</shaders>" + vbCrLf + T & T & T & "<swatchcolor RGB=""CAD1EE"">" + vbCrLf + T & T & T & T & "<sldcolorswatch:Optical Ambient=""1.000000"" Transparency=""0.000000"" Diffuse=""1.000000"" Specularity=""1.000000"" Shininess=""0.310000"" Emission=""0.000000""/>" + vbCrLf + T & T & T & "</swatchcolor>" + vbCrLf + T & T & "</material>"
